@@ -75,6 +75,7 @@ Public Class Frm_Restore
 
     '全データベースの取得
     Private Sub cmbserver_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbserver.SelectedIndexChanged
+        DBClose()
         connection()                                '全接続
 
 
@@ -90,8 +91,8 @@ Public Class Frm_Restore
         Dim strDB() As String = {"sp_dbv50sql", "Sp_dbv50sql", "未返却図書sql", "Sp_dbv60sql", "未返却図書60sql"}
 
         Try
-            ' An empty server box falls back to the first listed server. DBCon ignores this name
-            ' while con is already open, so the open connection keeps its server until DBClose.
+            ' An empty server box falls back to the first listed server. A change of server has
+            ' closed con first, so DBCon opens it to this name.
             strServer = Trim(IIf(Trim(cmbserver.Text) = "", Trim(cmbserver.Items(0)), Trim(cmbserver.Text)))
 
             DBCon(strServer)                            'データベース接続処理
@@ -395,11 +396,11 @@ Public Class Frm_Restore
         Next
         ' Only messages ending in this Japanese text count as progress. For "35 パーセント処理されました。",
         ' nIdx is 2, and the text before it gives 35.
-        nIdx = e.Message.LastIndexOf(" パーセント処理されました。")
+        nIdx = e.Errors(0).Message.LastIndexOf(" パーセント処理されました。")
         ' The check requires at least one character before the suffix.
         If nIdx >= 1 Then
             Try
-                nComplete = CInt(e.Message.Substring(0, nIdx))
+                nComplete = CInt(e.Errors(0).Message.Substring(0, nIdx))
             Catch exe As Exception
                 Exit Sub
             End Try
