@@ -75,7 +75,6 @@ Public Class Frm_Restore
 
     '全データベースの取得
     Private Sub cmbserver_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbserver.SelectedIndexChanged
-        DBClose()
         connection()                                '全接続
 
 
@@ -91,8 +90,8 @@ Public Class Frm_Restore
         Dim strDB() As String = {"sp_dbv50sql", "Sp_dbv50sql", "未返却図書sql", "Sp_dbv60sql", "未返却図書60sql"}
 
         Try
-            ' An empty server box falls back to the first listed server. A change of server has
-            ' closed con first, so DBCon opens it to this name.
+            ' An empty server box falls back to the first listed server. DBCon connects to this
+            ' name, closing a connection to another server first.
             strServer = Trim(IIf(Trim(cmbserver.Text) = "", Trim(cmbserver.Items(0)), Trim(cmbserver.Text)))
 
             DBCon(strServer)                            'データベース接続処理
@@ -325,9 +324,10 @@ Public Class Frm_Restore
     '　データベースオープン
     Private Sub DBCon(ByVal strServerName)
         '汎用データベース接続 
+        If con IsNot Nothing AndAlso con.DataSource <> strServerName Then DBClose()
         If con Is Nothing Then
             Dim strCon As String = ""
-            strCon = "Data Source = " & strServerName & ";User ID = sa" & ";Password = <password>" & ";Connect Timeout=90;"
+            strCon = "Data Source = " & strServerName & ";User ID = " & ConfigurationManager.AppSettings("UserID") & ";Password = " & ConfigurationManager.AppSettings("Password") & ";Connect Timeout=90;"
             'データベース接続
             con = New SqlConnection(strCon)
             con.Open()

@@ -3,22 +3,24 @@ End Class
 Public Class ProgressBarControl
     Private m_statusForm As Progress
     Private m_ValuePercent As Integer
+    Private m_Closed As Boolean
     Public Property ValuePercent() As Integer
         Get
             Return m_ValuePercent
         End Get
         Set(value As Integer)
             m_ValuePercent = value
-            If m_statusForm IsNot Nothing Then
-                ' Runs on the form's thread and waits; before the form exists, only the value is
-                ' kept.
+            If m_statusForm IsNot Nothing AndAlso m_statusForm.IsHandleCreated Then
+                ' Runs on the form's thread and waits; until its window exists, only the value is
+                ' kept, and Load shows it.
                 m_statusForm.Invoke(New MethodInvoker(AddressOf SetProgressValuePercent))
             End If
         End Set
     End Property
 
     Public Sub Close()
-        If m_statusForm IsNot Nothing Then
+        m_Closed = True
+        If m_statusForm IsNot Nothing AndAlso m_statusForm.IsHandleCreated Then
             m_statusForm.Invoke(New MethodInvoker(AddressOf ProgressClose))
         End If
     End Sub
@@ -29,6 +31,9 @@ Public Class ProgressBarControl
 
     Private Sub Run()
         m_statusForm = New Progress()
+        ' A Close that came before the window existed takes effect once it does.
+        AddHandler m_statusForm.Load, AddressOf SetProgressValuePercent
+        AddHandler m_statusForm.Load, Sub() If m_Closed Then ProgressClose()
         ' Blocks this thread until Close is called.
         m_statusForm.ShowDialog()
         m_statusForm.lblPer.Text = 0 & "%"

@@ -86,6 +86,24 @@ Public Class RestoreTests
         form.Show()
     End Sub
 
+    ' Runs shows on the progress window's own thread each time its percent label changes.
+    Private Sub OnPercent(shows As Action(Of Form, Control))
+        Dim watcher As New Threading.Thread(
+            Sub()
+                Dim progress As Progress = Nothing
+                Do While progress Is Nothing
+                    Threading.Thread.Sleep(10)
+                    Try
+                        progress = Application.OpenForms.OfType(Of Progress).FirstOrDefault()
+                    Catch ex As InvalidOperationException
+                    End Try
+                Loop
+                Dim label = progress.Controls.Find("lblPer", False)(0)
+                AddHandler label.TextChanged, Sub() shows(progress, label)
+            End Sub) With {.IsBackground = True}
+        watcher.Start()
+    End Sub
+
     Private Sub Restore(database As String, bak As String)
         form.cmbdatabase.Text = database
         bakFile = bak
@@ -119,22 +137,8 @@ Public Class RestoreTests
     Public Sub RestoreEndsOtherSessionsShowsProgressAndWritesTheFiles()
         StartServer(First, "Sp_dbv60sql")
         Open()
-        ' Watches the progress window, which runs on a thread of its own.
         Dim shown As New List(Of String)
-        Dim watcher As New Threading.Thread(
-            Sub()
-                Dim progress As Progress = Nothing
-                Do While progress Is Nothing
-                    Threading.Thread.Sleep(10)
-                    Try
-                        progress = Application.OpenForms.OfType(Of Progress).FirstOrDefault()
-                    Catch ex As InvalidOperationException
-                    End Try
-                Loop
-                Dim label = progress.Controls.Find("lblPer", False)(0)
-                AddHandler label.TextChanged, Sub() shown.Add(label.Text)
-            End Sub) With {.IsBackground = True}
-        watcher.Start()
+        OnPercent(Sub(progress, label) shown.Add(label.Text))
         Using other As New SqlConnection("Data Source=localhost," & First & ";Initial Catalog=Sp_dbv60sql;User ID=sa;Password=x;Pooling=false")
             other.Open()
             Restore("Sp_dbv60sql", Backup("Sp_dbv60sql"))
@@ -144,6 +148,16 @@ Public Class RestoreTests
         Assert.Contains("100%", shown)
         Assert.Equal("data of Sp_dbv60sql", File.ReadAllText(DataFile(First, "Sp_dbv60sql")))
         Assert.Equal("log of Sp_dbv60sql", File.ReadAllText(Path.Combine(folder, First & "Sp_dbv60sql.ldf")))
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheProgressWindowLetsTheRestoreFinish()
+        StartServer(First, "Sp_dbv60sql")
+        Open()
+        OnPercent(Sub(progress, label) progress.Close())
+        Restore("Sp_dbv60sql", Backup("Sp_dbv60sql"))
+        Assert.Equal({"成功しました"}, messages)
+        Assert.Equal("data of Sp_dbv60sql", File.ReadAllText(DataFile(First, "Sp_dbv60sql")))
     End Sub
 
     <Fact>

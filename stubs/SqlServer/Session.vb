@@ -290,8 +290,6 @@ Public Class Session
 
     Private Sub Restore(name As String, bakFile As String, fileNumber As Integer, stats As Integer, moves As List(Of String()))
         Const statement = "RESTORE DATABASE"
-        ' Opening the backup device takes a moment on a real server too.
-        Thread.Sleep(300)
         Dim sets = ReadBackup(bakFile, statement)
         If fileNumber < 1 OrElse fileNumber > sets.Count Then
             Throw New ServerError(4038, "デバイス '" & bakFile & "' にファイル ID " & fileNumber & " が見つかりません。", statement)
