@@ -31,7 +31,8 @@ Public Class ProgressBarControl
 
     Private Sub Run()
         m_statusForm = New Progress()
-        ' A Close that came before the window existed takes effect once it does.
+        ' Load shows the percent kept so far, and carries out a Close that came before the window
+        ' existed.
         AddHandler m_statusForm.Load, AddressOf SetProgressValuePercent
         AddHandler m_statusForm.Load, Sub() If m_Closed Then ProgressClose()
         ' Blocks this thread until Close is called.
