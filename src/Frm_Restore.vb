@@ -153,7 +153,7 @@ Public Class Frm_Restore
 
             'プログレスバーの表示
             con.FireInfoMessageEventOnUserErrors = True
-            AddHandler con.InfoMessage, AddressOf SqlConnect_InfoMassage
+            AddHandler con.InfoMessage, AddressOf SqlConnect_InfoMessage
 
             Call prg.Show()
 
@@ -377,7 +377,7 @@ Public Class Frm_Restore
 #End Region
 
 #Region "データ復元プロセスバー表示"
-    Private Sub SqlConnect_InfoMassage(ByVal sender As Object, ByVal e As SqlClient.SqlInfoMessageEventArgs)
+    Private Sub SqlConnect_InfoMessage(ByVal sender As Object, ByVal e As SqlClient.SqlInfoMessageEventArgs)
         Dim conn As SqlConnection = CType(sender, SqlConnection)
         Dim nIdx As Integer
         Dim nComplete As Integer
