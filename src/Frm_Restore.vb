@@ -3,7 +3,6 @@ Imports System.IO
 Public Class Frm_Restore
     '接続変数
     Private con As SqlConnection
-    Private con1 As SqlConnection
 
     Private cmd As SqlCommand
     Private dread As SqlDataReader
@@ -43,7 +42,6 @@ Public Class Frm_Restore
 
         'BAKファイルの選択
         If OpenFileDialog1.ShowDialog = Windows.Forms.DialogResult.OK Then
-            Dim bakFilePathName As String = String.Empty
             Cursor.Current = Cursors.WaitCursor
             ' bakFileChk runs after GetLogicalAndPhysicalName because that method clears
             ' bakDBList; the other order would leave the list empty, and RestoreChk would always
